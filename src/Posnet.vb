@@ -51,6 +51,11 @@ Public Class C_Posnet
     ''' </summary>
     Private proxyConfig As C_ProxyConfig = New C_ProxyConfig()
 
+    ' DoTran decodes replies as ISO-8859-9, a code page that .NET serves only through this provider.
+    Shared Sub New()
+        Encoding.RegisterProvider(CodePagesEncodingProvider.Instance)
+    End Sub
+
     Public Sub New()
         Init()
     End Sub
