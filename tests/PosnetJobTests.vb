@@ -176,6 +176,19 @@ Public Class PosnetJobTests
         Assert.StartsWith("Parameter Error : ", unset.GetResponseText())
     End Sub
 
+    ' DoAuthTranXML posts a bare XML declaration to its fixed URL; the default proxy takes it to the host.
+    <Fact>
+    Public Sub OlderClientReachesTheHostThroughTheDefaultProxy()
+        Dim saved As IWebProxy = WebRequest.DefaultWebProxy
+        WebRequest.DefaultWebProxy = New WebProxy("http://127.0.0.1:" & port)
+        Try
+            Dim reply = XElement.Parse(New C_PosnetIP().DoAuthTranXML(Card, "2912", "000", "order-1", "10000", "TL", "00"))
+            Assert.Equal("0001", reply.<errorcode>.Value)
+        Finally
+            WebRequest.DefaultWebProxy = saved
+        End Try
+    End Sub
+
     <Fact>
     Public Sub XmlRequestAndResponseAreWhatCrossedTheWire()
         posnet.DoTran(New C_PosnetRequest With {.ccno = Card}, "refund")
