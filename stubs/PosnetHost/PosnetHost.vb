@@ -92,7 +92,7 @@ Public Class PosnetHost
             If request.<mid>.Value = "" Or request.<tid>.Value = "" Then Throw New Declined("0002", "mid or tid is missing")
             Dim f As New Dictionary(Of String, String)
             Dim tran As XElement = request.Elements().FirstOrDefault(Function(e) e.Name <> "mid" And e.Name <> "tid")
-            If tran Is Nothing Then Return Run("", f)
+            If tran Is Nothing Then Throw New Declined("0003", "no transaction type")
             For Each field As XElement In tran.Elements()
                 f(field.Name.LocalName) = field.Value
             Next
