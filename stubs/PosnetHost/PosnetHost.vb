@@ -38,7 +38,6 @@ Public Class PosnetHost
     Private lastKey As Long = 0
 
     Public Sub New(ByVal port As Integer)
-        Encoding.RegisterProvider(CodePagesEncodingProvider.Instance)
         listener.Prefixes.Add("http://+:" & port & "/")
     End Sub
 
@@ -68,7 +67,7 @@ Public Class PosnetHost
             Try
                 context = listener.GetContext()
                 Dim body As String = New StreamReader(context.Request.InputStream).ReadToEnd()
-                Dim reply As Byte() = Encoding.GetEncoding("ISO-8859-9").GetBytes(Answer(If(HttpUtility.ParseQueryString(body)("xmldata"), body)).ToString())
+                Dim reply As Byte() = CodePagesEncodingProvider.Instance.GetEncoding("ISO-8859-9").GetBytes(Answer(If(HttpUtility.ParseQueryString(body)("xmldata"), body)).ToString())
                 context.Response.ContentType = "text/xml; charset=ISO-8859-9"
                 context.Response.OutputStream.Write(reply, 0, reply.Length)
                 context.Response.Close()
