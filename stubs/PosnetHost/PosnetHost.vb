@@ -114,8 +114,9 @@ Public Class PosnetHost
                 End If
                 If type = "vftsale" Then extra.AddRange(Vft(f("vftcode"), t.left, inst))
                 If type = "saleWP" Then
-                    If Number(f, "wpAmount") > t.left Then Throw New Declined("0007", "wpAmount is above amount")
-                    t.points = Spend(t.ccno, Number(f, "wpAmount") * 2)
+                    Dim wpAmount As Long = Number(f, "wpAmount")
+                    If wpAmount > t.left Then Throw New Declined("0007", "wpAmount is above amount")
+                    t.points = Spend(t.ccno, wpAmount * 2)
                     extra.AddRange(PointFields(t.ccno, t.points))
                 End If
                 For i As Integer = 0 To Campaigns.GetLength(0) - 1
@@ -125,10 +126,11 @@ Public Class PosnetHost
             Case "capt"
                 Need(f, "hostlogkey authcode amount currency")
                 Dim auth As Tran = Find(f, "auth")
+                Dim amount As Long = Number(f, "amount")
                 If auth.captured Then Throw New Declined("0006", "the auth is captured already")
-                If Number(f, "amount") > auth.left Then Throw New Declined("0007", "amount is above the auth's")
+                If amount > auth.left Then Throw New Declined("0007", "amount is above the auth's")
                 auth.captured = True
-                Return Approve(New Tran With {.type = type, .left = Number(f, "amount")}, extra)
+                Return Approve(New Tran With {.type = type, .left = amount}, extra)
             Case "authrev", "salerev", "captrev", "returnrev", "vftsalerev", "pointusagerev"
                 Need(f, If(type = "pointusagerev", "hostlogkey", "hostlogkey authcode"))
                 Dim t As Tran = Find(f, Reverses(type))
@@ -141,9 +143,10 @@ Public Class PosnetHost
             Case "return"
                 Need(f, "hostlogkey amount currency")
                 Dim t As Tran = Find(f, "sale", "saleWP", "capt", "vftsale")
-                If Number(f, "amount") > t.left Then Throw New Declined("0007", "amount is above what is left: " & t.left)
-                t.left -= Number(f, "amount")
-                Return Approve(New Tran With {.type = type, .left = Number(f, "amount")}, extra)
+                Dim amount As Long = Number(f, "amount")
+                If amount > t.left Then Throw New Declined("0007", "amount is above what is left: " & t.left)
+                t.left -= amount
+                Return Approve(New Tran With {.type = type, .left = amount}, extra)
             Case "pointinquiry"
                 Need(f, "ccno expdate")
                 Return Reply(PointFields(f("ccno"), Balance(f("ccno"))))
