@@ -636,6 +636,7 @@ Public Class C_PosnetIP
     ''' </summary>
     Private strhost_str As String = ""
     Private strownip_str As String = ""
+    Private strenckey_str As String = ""
     Private strport_str As String = ""
     Private strmid_str As String = ""
     Private strtid_str As String = ""
@@ -687,7 +688,7 @@ Public Class C_PosnetIP
     End Sub
     Public Sub SetEncKey(ByVal enckey As String)
 
-        strownip_str = enckey
+        strenckey_str = enckey
 
     End Sub
     Public Sub SetPort(ByVal port As String)
@@ -811,6 +812,7 @@ Public Class C_PosnetIP
                 err = ex.InnerException.Message
             End If
             System.Console.WriteLine(err)
+            Throw
         End Try
 
         System.Console.WriteLine(xmlResponse)
