@@ -77,7 +77,7 @@ Public Class C_Posnet
     ''' Removes every line feed, not only leading or trailing ones; carriage returns stay.
     ''' </summary>
     Public Function GetXMLResponse() As String
-        Return C_PosnetUtil.Trim(strResponseXMLData, Chr(&HA))
+        Return C_PosnetUtil.Trim(strResponseXMLData, ControlChars.Lf)
     End Function
 
     ''' <summary>
@@ -753,11 +753,11 @@ Public Class C_PosnetIP
     '******************************************************************************
     Private Function RemoveNullChars(ByVal text As String) As String
 
-        ' Keeps only the text before the first Chr(0), then trims spaces. For example "AB" &
-        ' Chr(0) & "xy" gives "AB".
+        ' Keeps only the text before the first null character, then trims spaces. For example
+        ' "AB" & ControlChars.NullChar & "xy" gives "AB".
         Dim nullcharloc As Short
 
-        nullcharloc = InStr(text, Chr(0))
+        nullcharloc = InStr(text, ControlChars.NullChar)
 
         If (nullcharloc > 0) Then
             text = Left(text, nullcharloc - 1)
