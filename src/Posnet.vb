@@ -537,8 +537,6 @@ Public Class C_Posnet
     ''' </summary>
     Public Function DoTran(ByVal posnetRequest As C_PosnetRequest, ByVal tranType As String) As Boolean
 
-        Dim ret As Boolean
-
         Dim xmlProcess As C_PosnetXML = New C_PosnetXML()
 
         Dim hc As New WebClient()
@@ -611,15 +609,13 @@ Public Class C_Posnet
                 Else
                     resp.errormessage = ("Parameter Error : " + e3.InnerException.Message)
                 End If
-                resp.errorcode = "901" ' def. Paarameter Error
+                resp.errorcode = "901" ' def. Parameter Error
                 Return False
         End Try
 
         ' Reached only after a successful post. The parser fills resp and decides the return
         ' value.
-        ret = xmlProcess.ParseResponseXML(strResponseXMLData, resp)
-
-        Return (ret)
+        Return xmlProcess.ParseResponseXML(strResponseXMLData, resp)
 
     End Function
 
